@@ -410,6 +410,8 @@ Namespace Server
                 End Select
 
                 oStreamWriter = GetStreamWriter(sLogFolder, sFileName, bExistsFile)
+                ' Lines end in CRLF on every platform, as Utilities.ReadLinesFile reads them.
+                oStreamWriter.NewLine = vbCrLf
 
                 ' Headers are written only for a new file or a just-rotated one, so each file
                 ' starts with exactly one header line.
@@ -503,14 +505,8 @@ Namespace Server
             Try
                 ' The archive name is the log name without ".TSV", plus "_", plus the current date
                 ' and time in the culture's default format, plus ".TSV".
-                sNewName = sLogFileName.Substring(0, (sLogFileName.Length - EXT_FILE.Length)) & "_" & DateTime.Now.ToString() & EXT_FILE
-
-                'Replace indesired characters
-                sNewName = sNewName.Replace("/", "_")
-                sNewName = sNewName.Replace(":", "_")
-                ' The ":" replacement also turns a drive such as "C:\" into "C_\". This restores
-                ' the drive colon while the time separators stay as "_".
-                sNewName = sNewName.Replace("_\", ":\")
+                ' The "/" and ":" of the date text become "_"; the folder part is left as it is.
+                sNewName = sLogFileName.Substring(0, (sLogFileName.Length - EXT_FILE.Length)) & "_" & DateTime.Now.ToString().Replace("/", "_").Replace(":", "_") & EXT_FILE
 
                 ' Overwrite is on, so a rotation that produces the same timestamp text replaces
                 ' the earlier archive.
