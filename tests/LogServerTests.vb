@@ -1,4 +1,3 @@
-Imports System.Configuration
 Imports Generic.LogD.Server
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
