@@ -2,6 +2,18 @@ Imports Generic.LogD.Server
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
+''' <summary>
+''' Run by the tests as w3wp.exe: Mono names a process after its program, so the library takes
+''' it for a web worker, whose logs are in the folder one level above the assembly
+''' </summary>
+Public Module WebWorker
+    Public Sub Main()
+        LogServer.SaveEventInLogFile("en la web")
+        LogServer.DeleteOldFilesLog(Date.Now.AddDays(-1))
+        Console.Write(LogServer.ReadClientLogOnError())
+    End Sub
+End Module
+
 Public Class LogServerTests
 
     Private Const HEAD As String = "d" & vbTab & "u" & vbTab & "m" & vbTab & "o" & vbTab & "c" & vbTab
@@ -25,6 +37,17 @@ Public Class LogServerTests
     Private Function MachineLogEntries(ByVal sSource As String) As EventLogEntry()
         If Not EventLog.Exists("Application") Then Return {}
         Return New EventLog("Application").Entries.Cast(Of EventLogEntry)().Where(Function(oEntry) oEntry.Source = sSource).ToArray()
+    End Function
+
+    Private Function RunAsWebWorker() As String
+        Dim sBin As String = Path.GetDirectoryName(m_sLogDir)
+        File.Copy(GetType(WebWorker).Assembly.Location, Path.Combine(sBin, "w3wp.exe"), True)
+        File.Copy(GetType(WebWorker).Assembly.Location & ".config", Path.Combine(sBin, "w3wp.exe.config"), True)
+
+        Dim oWorker As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(sBin, "w3wp.exe") & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim sOutput As String = oWorker.StandardOutput.ReadToEnd()
+        oWorker.WaitForExit()
+        Return sOutput
     End Function
 
     <Fact>
@@ -182,6 +205,13 @@ Public Class LogServerTests
         LogServer.DeleteOldFilesLog(Date.Now.AddDays(-1))
 
         Assert.Equal({"nuevo.TSV", "viejo.txt"}, Directory.GetFiles(m_sLogDir).Select(Function(sFile) Path.GetFileName(sFile)).OrderBy(Function(sFile) sFile))
+
+        Dim sWebLog As String = Path.Combine(Path.GetDirectoryName(m_sLogDir), "..", "log")
+        Directory.CreateDirectory(sWebLog)
+        File.WriteAllText(Path.Combine(sWebLog, "viejo.TSV"), "x")
+        File.SetLastWriteTime(Path.Combine(sWebLog, "viejo.TSV"), Date.Now.AddDays(-10))
+        RunAsWebWorker()
+        Assert.False(File.Exists(Path.Combine(sWebLog, "viejo.TSV")))
     End Sub
 
     <Fact>
@@ -202,6 +232,8 @@ Public Class LogServerTests
         Assert.Contains("segundo", sRead)
         Assert.Contains("tercero", sRead)
         Assert.Contains("evento", sRead)
+
+        Assert.Contains("en la web", RunAsWebWorker())
     End Sub
 
 End Class

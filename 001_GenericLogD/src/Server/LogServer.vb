@@ -430,6 +430,13 @@ Namespace Server
                 ' could not be written.
                 SaveInMachineApplicationLog(sFileName, UNABLE_TO_SAVE_DATA & sLogFolder, EventLogEntryType.Error)
             Finally
+                ' Also when writing failed, so the file is not held open until the writer is collected.
+                If oStreamWriter IsNot Nothing Then
+                    Try
+                        oStreamWriter.Close()
+                    Catch
+                    End Try
+                End If
                 oStreamWriter = Nothing
                 oCallingAssembly = Nothing
             End Try
@@ -579,7 +586,7 @@ Namespace Server
         End Sub
 
         ''' <summary>
-        ''' Function that removes the CR and CRLF characters from a text
+        ''' Function that removes the CRLF, CR and LF line breaks from a text
         ''' </summary>
         ''' <param name="sText">String to evaluate</param>
         ''' <returns>String evaluated</returns>
@@ -589,10 +596,10 @@ Namespace Server
 
             Dim sTextReplace As String
 
-            ' CRLF must be removed before lone CR. In the reverse order, each CRLF would leave its
-            ' LF behind.
+            ' CRLF is removed first, then any lone CR or LF, so no line break is left in the record.
             sTextReplace = sText.Replace(vbCrLf, "")
             sTextReplace = sTextReplace.Replace(vbCr, "")
+            sTextReplace = sTextReplace.Replace(vbLf, "")
 
             On Error GoTo 0
 
@@ -697,8 +704,13 @@ Namespace Server
                 bDelete = True
                 sCurrentDir = oCallingAssembly.Directory
                 sCurrentAsm = oCallingAssembly.Name
-                ' Only this "log" subfolder of the calling assembly's directory is scanned.
-                sLogFolder = sCurrentDir & LOG_FOLDER
+                ' Only the log folder that SaveDataInFile writes to is scanned: one level above the
+                ' assembly directory for w3wp or WebDev, else its "log" subfolder.
+                If (Process.GetCurrentProcess().ProcessName.StartsWith("w3wp") Or Process.GetCurrentProcess().ProcessName.StartsWith("WebDev")) Then
+                    sLogFolder = sCurrentDir & "\..\log"
+                Else
+                    sLogFolder = sCurrentDir & LOG_FOLDER
+                End If
 
                 If Directory.Exists(sLogFolder) Then
                     sFiles = Directory.GetFiles(sLogFolder)
@@ -755,11 +767,15 @@ Namespace Server
             Try
 
                 sCurrentDir = oCallingAssembly.Directory
-                ' Names come from the AppDomain friendly name, matching the plain first-choice
-                ' names written by SaveDataInFile. Numbered and archived files are not read.
-                sCurrentAsm = System.AppDomain.CurrentDomain.FriendlyName
+                ' Names and folder are those of the plain first-choice files written by
+                ' SaveDataInFile. Numbered and archived files are not read.
+                sCurrentAsm = GetLogFileName(System.AppDomain.CurrentDomain.FriendlyName)
 
-                sLogFolder = sCurrentDir & LOG_FOLDER
+                If (Process.GetCurrentProcess().ProcessName.StartsWith("w3wp") Or Process.GetCurrentProcess().ProcessName.StartsWith("WebDev")) Then
+                    sLogFolder = sCurrentDir & "\..\log"
+                Else
+                    sLogFolder = sCurrentDir & LOG_FOLDER
+                End If
 
                 If Directory.Exists(sLogFolder) Then
                     'Reading of the text in the last lines of the last log file
