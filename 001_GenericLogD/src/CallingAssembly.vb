@@ -27,13 +27,4 @@ Friend Class CallingAssembly
         End Get
     End Property
 
-    ''' <summary>
-    ''' Simple name of the calling assembly
-    ''' </summary>
-    Friend ReadOnly Property Name() As String
-        Get
-            Return m_oAssembly.GetName().Name
-        End Get
-    End Property
-
 End Class

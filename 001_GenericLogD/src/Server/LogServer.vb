@@ -695,15 +695,11 @@ Namespace Server
             Dim sFiles() As String
             Dim sLogFolder As String
             Dim sCurrentDir As String
-            Dim sCurrentAsm As String
             Dim sFileName As String
-            Dim bDelete As Boolean
             Dim oFileInfo As FileInfo
             Dim oCallingAssembly As CallingAssembly = New CallingAssembly
             Try
-                bDelete = True
                 sCurrentDir = oCallingAssembly.Directory
-                sCurrentAsm = oCallingAssembly.Name
                 ' Only the log folder that SaveDataInFile writes to is scanned: one level above the
                 ' assembly directory for w3wp or WebDev, else its "log" subfolder.
                 If (Process.GetCurrentProcess().ProcessName.StartsWith("w3wp") Or Process.GetCurrentProcess().ProcessName.StartsWith("WebDev")) Then
