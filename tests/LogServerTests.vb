@@ -31,7 +31,7 @@ Public Class LogServerTests
     End Function
 
     Private Function Fields(ByVal sLine As String) As String()
-        Return sLine.Split(CChar(vbTab))
+        Return sLine.Split(vbTab)
     End Function
 
     Private Function MachineLogEntries(ByVal sSource As String) As EventLogEntry()
